@@ -1,7 +1,7 @@
 Public Class protection
     Dim Nombre As Integer, fin As Integer
     Dim nombreEssai As Integer
-    Dim accesTexte As textes
+    Dim accesTexte As New textes
     Dim resultat As Integer
     Dim nomfich1 As String, nomfich2 As String  ' variation bars 1 et 2
     Dim mailAdresse As String   ' mail
@@ -14,6 +14,29 @@ Public Class protection
     Dim dtime1 As Date
     Dim dtime2 As Date
     Dim dtime3 As Date
+
+    Public Sub New()
+        InitializeComponent()
+        '1. adresse du dossier de protection et des fichiers
+        adresseProtect = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LAM100")
+        nomfich1 = System.IO.Path.Combine(adresseProtect, "variation1.txt")
+        nomfich2 = System.IO.Path.Combine(adresseProtect, "variation2.txt")
+        nomfich3 = System.IO.Path.Combine(adresseProtect, "variation3.txt")
+        nomfich4 = System.IO.Path.Combine(adresseProtect, "variation4.txt")
+        nomfich5 = System.IO.Path.Combine(adresseProtect, "variation5.txt")
+        nomfich6 = System.IO.Path.Combine(adresseProtect, "variation6.txt")
+        nomfich7 = System.IO.Path.Combine(adresseProtect, "variation7.txt")
+        nomfich8 = System.IO.Path.Combine(adresseProtect, "variation8.txt")
+        nomfich9 = System.IO.Path.Combine(adresseProtect, "variation9.txt")
+        nomfich10 = System.IO.Path.Combine(adresseProtect, "variation10.txt")
+        nomfich11 = System.IO.Path.Combine(adresseProtect, "variation11.txt")
+        '2. dates erratiques
+        dtime1 = New Date(1998, 3, 17, 4, 12, 51)
+        dtime2 = New Date(2001, 11, 2, 23, 47, 6)
+        dtime3 = New Date(1996, 7, 29, 13, 5, 38)
+        '3. adresse mail du fabriquant (à remplacer par la vraie)
+        mailAdresse = "contact@example.com"
+    End Sub
 
     Private Sub protection_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
