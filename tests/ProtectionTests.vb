@@ -1,16 +1,13 @@
 ' tests de la protection, ouverte comme le programme appelant l'ouvre (ShowDialog), sous Xvfb
 Public Class ProtectionTests
 
+    Private ReadOnly Dossier As String
+
     ' chaque test a son propre dossier de données d'application
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()))
+        Dossier = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LAM100")
     End Sub
-
-    Private ReadOnly Property Dossier As String
-        Get
-            Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LAM100")
-        End Get
-    End Property
 
     ' montre la protection, fait l'action pendant qu'elle est ouverte, puis la ferme si elle l'est encore
     Private Function Ouvrir(Optional ByVal action As Action(Of protection) = Nothing) As protection
@@ -37,7 +34,7 @@ Public Class ProtectionTests
         Return CType(f.Controls("NumericUpDown1"), NumericUpDown)
     End Function
 
-    ' clique sur le bouton, ferme la boîte de message qu'il ouvre et rend son texte
+    ' clique sur le bouton, ferme la boîte de message qu'il ouvre et rend son texte (champ msgbox_text de Mono)
     Private Function Message(ByVal f As protection, ByVal bouton As String) As String
         Dim texte As String = Nothing
         Dim minuteur As New Timer With {.Interval = 50}
