@@ -71,7 +71,7 @@ Public Class ProtectionTests
 
     <Fact>
     Public Sub UtilisationsEpuiseesClefFausseAvertitEtRemetAZero()
-        For i = 10 To 1 Step -1
+        For i = 1 To 10
             Assert.True(Ouvrir().Essai())
         Next
         Dim texte As String = Nothing
