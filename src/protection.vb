@@ -17,7 +17,7 @@ Public Class protection
 
     Public Sub New()
         InitializeComponent()
-        '1. adresse du dossier de protection et des fichiers
+        'adresse du dossier de protection et des fichiers
         adresseProtect = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LAM100")
         nomfich1 = System.IO.Path.Combine(adresseProtect, "variation1.txt")
         nomfich2 = System.IO.Path.Combine(adresseProtect, "variation2.txt")
@@ -30,11 +30,11 @@ Public Class protection
         nomfich9 = System.IO.Path.Combine(adresseProtect, "variation9.txt")
         nomfich10 = System.IO.Path.Combine(adresseProtect, "variation10.txt")
         nomfich11 = System.IO.Path.Combine(adresseProtect, "variation11.txt")
-        '2. dates erratiques
+        'dates erratiques
         dtime1 = New Date(1998, 3, 17, 4, 12, 51)
         dtime2 = New Date(2001, 11, 2, 23, 47, 6)
         dtime3 = New Date(1996, 7, 29, 13, 5, 38)
-        '3. adresse mail du fabriquant (à remplacer par la vraie)
+        'adresse mail du fabriquant (à remplacer par la vraie)
         mailAdresse = "contact@example.com"
     End Sub
 
@@ -46,7 +46,7 @@ Public Class protection
             If clefOK() = True Then
                 Me.Close()
             Else
-                '15. Création du dossier de protection
+                'Création du dossier de protection
                 If Not (System.IO.Directory.Exists(adresseProtect)) Then     'creation du dossier de protection si il n'existe pas
                     Try
                         System.IO.Directory.CreateDirectory(adresseProtect)     ' création
@@ -57,7 +57,7 @@ Public Class protection
                     End Try
                 End If
 
-                '16. Création du fichier de vibration1 ( si il n' existe pas dans le dossier de protection)
+                'Création du fichier de variation1 ( si il n' existe pas dans le dossier de protection)
                 If Not (System.IO.File.Exists(nomfich1)) Then    ' variation 1 non existante
                     Nombre = nombreCree()
                     accesTexte.creer(nomfich1)
@@ -69,7 +69,7 @@ Public Class protection
 
                 Label1.Text = "le code est : " + Nombre.ToString
 
-                ' 19. verification du temps d'utilisation
+                ' verification du temps d'utilisation
 
                 test()
 
@@ -80,7 +80,7 @@ Public Class protection
 
     End Sub
 
-    '17. fonction creation du nombre alèatoire
+    'fonction creation du nombre alèatoire
     Private Function nombreCree() As Integer
         Try
             Dim nombre As Integer
@@ -93,7 +93,7 @@ Public Class protection
 
     End Function
 
-    ' 30. fonction de calcul de la clef clef
+    ' fonction de calcul de la clef
     Public Function calcul(ByVal nombre As Integer) As Integer
         Try
             Dim resultat As Integer
@@ -108,7 +108,7 @@ Public Class protection
         NumericUpDown1.Value = 0
     End Sub
 
-    '27. code validation
+    'code validation
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
         Try
@@ -143,7 +143,7 @@ Public Class protection
 
     End Sub
 
-    '14. fonction pour envoyer mail pour avoir la clé
+    'fonction pour envoyer mail pour avoir la clé
     Public Function OpenEmail(ByVal EmailAddress As String, ByVal Subject As String, Optional ByVal Body As String = "Merci d'indiquer le nom du laboratoire et la ville") As Boolean
 
         ' Returns TRUE/FALSE if the E-Mail application was successfully opened or not
@@ -176,18 +176,18 @@ Public Class protection
 
     End Function
 
-    ' 20. test d'utilisation du logiciel
+    ' test d'utilisation du logiciel
     Private Sub test()
         Try
             If Not (System.IO.File.Exists(nomfich2)) Then      'si le fichier de contrôle n'existe pas 
 
                 If Not (System.IO.File.Exists(nomfich3)) Then      '       si le fichier du compteur n'existe pas   
-                    '21. utilisations gratuites
+                    'utilisations gratuites
                     Button4.Visible = True
                     Button4.Text = "Vous avez 10 utilisations gratuites"
                     nombreEssai = 10
 
-                    '21. Création 3 et nombre alèatoire dans le fichier3 ,dtime4
+                    'Création du fichier3 avec le nombre d'utilisations restantes
                     accesTexte.creer(nomfich3)      ' acte physique
                     accesTexte.ecrire(nomfich3, 9)
                     System.IO.File.SetCreationTime(nomfich3, dtime1)
@@ -283,7 +283,7 @@ Public Class protection
         Me.Close()
     End Sub
 
-    ' 31. essai de fonctionnement
+    ' essai de fonctionnement
     Public Function Essai() As Boolean
         Dim resu As Integer
 
@@ -299,7 +299,7 @@ Public Class protection
         End If
     End Function
 
-    ' 29. lecture des fichiers de cle
+    ' lecture des fichiers de cle
     Public Function clefOK() As Boolean
         If System.IO.File.Exists(nomfich2) Then      'si le fichier de clé existe
             If System.IO.File.Exists(nomfich1) Then      'si le fichier de nombre existe
