@@ -2,8 +2,7 @@ Public Class protection
     Dim Nombre As Integer, fin As Integer
     Dim nombreEssai As Integer
     Dim accesTexte As New textes
-    Dim resultat As Integer
-    Dim nomfich1 As String, nomfich2 As String  ' variation bars 1 et 2
+    Dim nomfich1 As String, nomfich2 As String  ' variations 1 (code) et 2 (clef)
     Dim mailAdresse As String   ' mail
     Dim adresseProtect As String    ' adresse fichiers
     Dim nomfich3 As String, nomfich4 As String ' nombre utilisations et dtime4 
@@ -40,8 +39,6 @@ Public Class protection
 
     Private Sub protection_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
-
-            Dim di As New IO.DirectoryInfo(nomfich3)
 
             If clefOK() = True Then
                 Me.Close()
